@@ -27,21 +27,21 @@ Partial Class BsServer
         Try
             Dim bExists As Boolean
 
-            glNtsMutexGlobal = 0
-            glNtsMutexLocal = 0
+            glSolnonexMutexGlobal = 0
+            glSolnonexMutexLocal = 0
 
             '****************************************************************
             ' Controllo solo per la versione finale
             '****************************************************************
             If Val(GetSettingReg("Business", "Business\Debug", "DisableMutex", "0")) = 0 Then
-                Call NtsMutexCrea("NtsBusServMutex", bExists)
+                Call SolnonexMutexCrea("NtsBusServMutex", bExists)
                 If bExists Then
                     MsgBox("Il programma BUSSERV.EXE è già in esecuzione. Impossibile avviarlo nuovamente.", MsgBoxStyle.Exclamation, "Messaggio di Business NET")
                     Me.Close()
                     Exit Sub
                 End If
 
-                If NtsMutexTrova("NtsBusSetupMutex") Then
+                If SolnonexMutexTrova("NtsBusSetupMutex") Then
                     MsgBox("Uno o più componenti di Business NET, sotto indicati, sono attualmente in esecuzione:" & vbCrLf & vbCrLf & _
                     "BUSSETUP.EXE (Installazione di Business NET) " & vbCrLf & vbCrLf & _
                     "Chiudere tutte le istanze dei programmi prima di eseguire l'applicazione.", MsgBoxStyle.Exclamation, "Messaggio di Business NET")
@@ -49,7 +49,7 @@ Partial Class BsServer
                     Exit Sub
                 End If
 
-                If NtsMutexTrova("NtsBusAggMutex") Then
+                If SolnonexMutexTrova("NtsBusAggMutex") Then
                     MsgBox("Uno o più componenti di Business NET, sotto indicati, sono attualmente in esecuzione:" & vbCrLf & vbCrLf & _
                     "BUSAGGN.EXE (Installazione aggiornamenti) " & vbCrLf & vbCrLf & _
                     "Chiudere tutte le istanze dei programmi prima di eseguire l'applicazione.", MsgBoxStyle.Exclamation, "Messaggio di Business NET")
@@ -118,7 +118,7 @@ Partial Class BsServer
     Private Sub BsServer_FormClosed(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         Try
             '...Elimina il mutex
-            Call NtsMutexElimina()
+            Call SolnonexMutexElimina()
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Messaggio da BusServ", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
