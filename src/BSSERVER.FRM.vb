@@ -479,8 +479,11 @@ ExitProc:
                         If Mid(strAscoltato, 4, 8) = "BS__SIAL" Then
                             lCount = lCount + 1
                             If strEdRemoto = "" Then
+                                '...The tray icon is changed on the form's own thread
+                                Me.Invoke(Sub()
                                 NotifyIcon1.Text = "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")"
                                 ModifyIcon2("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
+                                          End Sub)
                                 Beep()
                                 nIndice = 1
                             End If
@@ -491,12 +494,14 @@ ExitProc:
                                 strEdRemoto = strEdRemoto & Strings.Left("Mittente:          ", 10) & arrResults(1) & vbCrLf & Strings.Left("Oggetto:          ", 10) & arrResults(2) & vbCrLf & Strings.Left("Testo:          ", 10) & arrResults(3) & vbCrLf & vbCrLf
                             End If
                             strMeText = "   Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")                                                    " & Now
-                            NotifyIcon1.ShowBalloonTip(5000, "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", "Mittente: " & arrResults(1) & vbCrLf & "Oggetto: " & arrResults(2), ToolTipIcon.Info)
+                            Me.Invoke(Sub() NotifyIcon1.ShowBalloonTip(5000, "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", "Mittente: " & arrResults(1) & vbCrLf & "Oggetto: " & arrResults(2), ToolTipIcon.Info))
                         Else
                             If strEdRemoto = "" Then
                                 lCount = lCount + 1
+                                Me.Invoke(Sub()
                                 NotifyIcon1.Text = "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")"
                                 ModifyIcon2("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
+                                          End Sub)
                                 Beep()
                                 nIndice = 1
                             End If
