@@ -54,12 +54,12 @@ Partial Friend Class fmPath
             AddDirSep((edPath.Text))
             ' The check ignores case, so "x.TXT" is kept and "x" becomes "x.txt".
             If LCase(Strings.Right(edPath.Text, 4)) <> ".txt" Then edPath.Text = edPath.Text + ".txt"
+            SeparatePathAndFileName(edPath.Text, strPath, strName)
             If Not IO.Directory.Exists(strPath) Then
                 MsgBox("Percorso: " + strPath + " inesistente.", MsgBoxStyle.Exclamation, "Messaggio di BusServ")
                 edPath.Focus()
                 Exit Sub
             End If
-            SeparatePathAndFileName(edPath.Text, strPath, strName)
             ' gbAnnullato is False and gstrPath is set only on this path. The Annulla button is
             ' the only other way to close, since ControlBox is off.
             gbAnnullato = False
