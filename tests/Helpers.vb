@@ -116,10 +116,15 @@ Module Helpers
 
     ' The text of the window's alert box, copied through the clipboard as a user would.
     Function WindowText() As String
-        ClickWindow(0.2, 0.2)
-        Run("xdotool", "key --window " & FindWindow(MainTitle) & " ctrl+a ctrl+c")
-        Threading.Thread.Sleep(300)
-        Return Run("xclip", "-o -selection clipboard").Replace(vbCr, "")
+        Dim strText As String = ""
+        WaitUntil(Function()
+                      ClickWindow(0.2, 0.2)
+                      Run("xdotool", "key --window " & FindWindow(MainTitle) & " ctrl+Home shift+ctrl+End ctrl+c")
+                      Threading.Thread.Sleep(300)
+                      strText = Run("xclip", "-o -selection clipboard").Replace(vbCr, "")
+                      Return strText <> ""
+                  End Function, 5)
+        Return strText
     End Function
 
     Sub ShowWindow()
