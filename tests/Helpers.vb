@@ -56,9 +56,9 @@ Module Helpers
     End Function
 
     ' Waits for the dialog titled strTitle, types strTyped if given, and presses Return on it.
-    Function Answer(strTitle As String, Optional strTyped As String = Nothing) As Task(Of Boolean)
+    Function Answer(strTitle As String, Optional strTyped As String = Nothing, Optional nSeconds As Integer = 15) As Task(Of Boolean)
         Return Task.Run(Function()
-                            If Not WaitUntil(Function() FindWindow("^" & strTitle & "$") <> "") Then Return False
+                            If Not WaitUntil(Function() FindWindow("^" & strTitle & "$") <> "", nSeconds) Then Return False
                             Threading.Thread.Sleep(500)
                             If strTyped IsNot Nothing Then Run("xdotool", "type --window " & FindWindow("^" & strTitle & "$") & " " & strTyped)
                             Run("xdotool", "key --window " & FindWindow("^" & strTitle & "$") & " Return")
