@@ -481,8 +481,8 @@ ExitProc:
                             If strEdRemoto = "" Then
                                 '...The tray icon is changed on the form's own thread
                                 Me.Invoke(Sub()
-                                NotifyIcon1.Text = "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")"
-                                ModifyIcon2("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
+                                              NotifyIcon1.Text = "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")"
+                                              ModifyIcon2("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
                                           End Sub)
                                 Beep()
                                 nIndice = 1
@@ -499,8 +499,8 @@ ExitProc:
                             If strEdRemoto = "" Then
                                 lCount = lCount + 1
                                 Me.Invoke(Sub()
-                                NotifyIcon1.Text = "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")"
-                                ModifyIcon2("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
+                                              NotifyIcon1.Text = "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")"
+                                              ModifyIcon2("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
                                           End Sub)
                                 Beep()
                                 nIndice = 1
