@@ -23,6 +23,14 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub StartsHiddenInTheTrayListeningOnPort1001()
+        Threading.Thread.Sleep(2000)
+        Assert.False(oProgram.HasExited)
+        Assert.True(Listening(1001))
+        Assert.Equal("", FindWindow(MainTitle))
+    End Sub
+
+    <Fact>
     Public Sub RegistersTheMachineNameWithTheAlertServer()
         Dim oListener As New TcpListener(IPAddress.IPv6Any, 1002)
         oListener.Server.DualMode = True
