@@ -17,6 +17,7 @@ Partial Class BsServer
     Dim oTcpServer As TcpListener = Nothing
     Dim thServer As Thread
     Dim oTcpClient As TcpClient = New TcpClient
+    Dim tConnessione As Tasks.Task = Nothing
 
     Public Shared strEdRemoto As String = ""
     Public Shared strMeText As String = ""
@@ -62,6 +63,7 @@ Partial Class BsServer
             intMax = 0
 
             thServer = New Thread(AddressOf Me.thServerEvent)
+            thServer.IsBackground = True '...The listener thread ends with the program
             oTcpServer = New TcpListener(1001)
 
             oTcpServer.Start()
@@ -164,7 +166,7 @@ Partial Class BsServer
             SaveFileDialog1.InitialDirectory = "C:\"
 
             SaveFileDialog1.FileName = stDefaultName
-            SaveFileDialog1.ShowDialog()
+            If SaveFileDialog1.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
 
             If SaveFileDialog1.FileName <> "" Then
                 strNomeFile = SaveFileDialog1.FileName
@@ -343,7 +345,7 @@ Partial Class BsServer
         Dim arbBox As Byte()
 
         Try
-            If oTcpClient.Connected Then
+            If oTcpClient.Connected AndAlso tConnessione Is Nothing Then
                 oTcpClient.Close()
                 oTcpClient = Nothing
                 Timer2.Stop()
@@ -351,8 +353,12 @@ Partial Class BsServer
             End If
 
             '...Crea un nuovo oTcpClient
+            '...The connection is awaited over the next ticks, not on the form's thread
             Try
-                oTcpClient.Connect(strAlertServer, 1002)
+                If tConnessione Is Nothing Then tConnessione = oTcpClient.ConnectAsync(strAlertServer, 1002)
+                If Not tConnessione.IsCompleted Then Exit Sub
+                If tConnessione.IsFaulted Then tConnessione = Nothing : GoTo ExitProc
+                tConnessione = Nothing
             Catch e As Exception
                 GoTo ExitProc
             End Try
@@ -450,6 +456,7 @@ ExitProc:
                 If Strings.Left(strAscoltato, 3) = "-*-" Then
                     If Mid(strAscoltato, 4, 7) = "BUSPICK" Then
                         arrResults = strAscoltato.Split(";")
+                        ReDim Preserve arrResults(Math.Max(3, UBound(arrResults))) '...Missing fields are Nothing
                         strFile = Application.StartupPath
                         If ArgomentiValidi(arrResults(1), arrResults(2), arrResults(3)) Then
                             strParam = arrResults(2) & " . " & arrResults(3) & " Business BNPKSTET /B " & arrResults(1)
@@ -458,6 +465,7 @@ ExitProc:
                     End If
                     If Mid(strAscoltato, 4, 7) = "BBSPICK" Then
                         arrResults = strAscoltato.Split(";")
+                        ReDim Preserve arrResults(Math.Max(3, UBound(arrResults))) '...Missing fields are Nothing
                         strFile = Application.StartupPath
                         If ArgomentiValidi(arrResults(1), arrResults(2), arrResults(3)) Then
                             strParam = arrResults(2) & " . " & arrResults(3) & " Business BNPKPICK /B SCHE_BBPKPICK" & RitornaNomeUtBub(arrResults(1))
@@ -467,6 +475,7 @@ ExitProc:
 
                     If Mid(strAscoltato, 4, 7) = "BBSRICM" Then
                         arrResults = strAscoltato.Split(";")
+                        ReDim Preserve arrResults(Math.Max(3, UBound(arrResults))) '...Missing fields are Nothing
                         strFile = Application.StartupPath
                         If ArgomentiValidi(arrResults(1), arrResults(2), arrResults(3)) Then
                             strParam = arrResults(2) & " . " & arrResults(3) & " Business BNPKRICM /B SCHE_BBPKRICM" & RitornaNomeUtBub(arrResults(1))
@@ -488,6 +497,7 @@ ExitProc:
                                 nIndice = 1
                             End If
                             arrResults = strAscoltato.Split(";")
+                            ReDim Preserve arrResults(Math.Max(3, UBound(arrResults)))
                             If arrResults(3) = "*--" Then
                                 strEdRemoto = strEdRemoto & Strings.Left("Mittente:          ", 10) & arrResults(1) & vbCrLf & Strings.Left("Oggetto:          ", 10) & arrResults(2) & vbCrLf & vbCrLf
                             Else
@@ -506,6 +516,7 @@ ExitProc:
                                 nIndice = 1
                             End If
                             arrResults = Split(strAscoltato, ";")
+                            ReDim Preserve arrResults(Math.Max(1, UBound(arrResults)))
                             If arrResults(1) = "*--" Then
                                 strEdRemoto = strEdRemoto & arrResults(0) & vbCrLf + vbCrLf
                             Else
@@ -515,6 +526,7 @@ ExitProc:
                         End If
                     End If
                 End If
+                oTcpClientRemoto.Close()
             End While
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Messaggio da BusServ", MessageBoxButtons.OK, MessageBoxIcon.Error)

@@ -176,6 +176,7 @@ Module Stdreg
 
                 If GetSettingRegPerUser = 0 Then
                     ' leggo da LOCALMACHINE
+                    cn.Close()
                     GoTo LeggiRegistro
                 End If
 

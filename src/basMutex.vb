@@ -40,7 +40,7 @@ Module basMutex
 
 
     'OPENMUTEX
-    Private Declare Function CreateMutex Lib "kernel32" Alias "CreateMutexA" (ByVal lpMutexAttributes As Integer, ByVal bInitialOwner As Integer, ByVal lpName As String) As Integer
+    Private Declare Function CreateMutex Lib "kernel32" Alias "CreateMutexA" (ByRef lpMutexAttributes As SECURITY_ATTRIBUTES, ByVal bInitialOwner As Integer, ByVal lpName As String) As Integer
     Private Declare Function OpenMutex Lib "kernel32" Alias "OpenMutexA" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal lpName As String) As Integer
     Private Declare Function ReleaseMutex Lib "kernel32" (ByVal hMutex As Integer) As Integer
     Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
@@ -112,12 +112,12 @@ Module basMutex
         ret1 = InitializeSecurityDescriptor(lpSecurityDescriptor, SECURITY_DESCRIPTOR_REVISION)
         res2 = Err.LastDllError
 
-        If ret1 = 0 Then Return False
+        If ret1 = 0 Then Marshal.FreeCoTaskMem(lpSecurityDescriptor) : Return False
 
         ret1 = SetSecurityDescriptorDacl(lpSecurityDescriptor, 1, 0, 0)
         res2 = Err.LastDllError
 
-        If ret1 = 0 Then Return False
+        If ret1 = 0 Then Marshal.FreeCoTaskMem(lpSecurityDescriptor) : Return False
 
         SA.lpSecurityDescriptor = CInt(lpSecurityDescriptor)
         SA.bInheritHandle = CInt(1) 'True
@@ -125,15 +125,16 @@ Module basMutex
         SA.nLength = Len(SA)
 
         ' Crea semaforo globale (per HKEY_LOCAL_MACHINE)
-        ret1 = CreateMutex(VarPtr(SA), CInt(1), ("Global\" & strMutexName))
+        ret1 = CreateMutex(SA, CInt(1), ("Global\" & strMutexName))
         res2 = Err.LastDllError
         If res2 = ERROR_ALREADY_EXISTS Then bExist = True
         glSolnonexMutexGlobal = CInt(ret1)
 
         ' Crea semaforo locale (per HKEY_CURRENT_USER)
-        ret1 = CreateMutex(VarPtr(SA), CInt(0), strMutexName)
+        ret1 = CreateMutex(SA, CInt(0), strMutexName)
         res2 = Err.LastDllError
         glSolnonexMutexLocal = CInt(ret1)
+        Marshal.FreeCoTaskMem(lpSecurityDescriptor)
 
         Return True
 
@@ -167,11 +168,16 @@ Module basMutex
     End Function
 
     Public Function SolnonexMutexTrova(ByVal strMutexName As String) As Boolean
+        Dim hMutex As Integer
         Try
-            If OpenMutex(MUTEX_ALL_ACCESS, 0, strMutexName) <> 0 Then
+            hMutex = OpenMutex(MUTEX_ALL_ACCESS, 0, strMutexName)
+            If hMutex <> 0 Then
+                CloseHandle(hMutex)
                 Return True
             Else
-                If (OpenMutex(MUTEX_ALL_ACCESS, 0, ("Global\" & strMutexName))) <> 0 Then
+                hMutex = OpenMutex(MUTEX_ALL_ACCESS, 0, ("Global\" & strMutexName))
+                If hMutex <> 0 Then
+                    CloseHandle(hMutex)
                     Return True
                 End If
 

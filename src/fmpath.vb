@@ -103,12 +103,15 @@ Partial Friend Class fmPath
         Dim lpIDList As Integer
         Dim BI As BrowseInfo
         Dim Tot, Z As String
+        Dim pTitle As IntPtr
         Try
             Z = vbCrLf & "Selezionare la directory di destinazione."
             BI.hWndOwner = Me.Handle.ToInt32
-            BI.lpszTitle = lstrcat(Z, "")
+            pTitle = Marshal.StringToHGlobalAnsi(Z)
+            BI.lpszTitle = pTitle.ToInt32
             BI.ulFlags = BIF_RETURNONLYFSDIRS
             lpIDList = SHBrowseForFolder(BI)
+            Marshal.FreeHGlobal(pTitle)
             ' A nonzero item list means a folder was chosen. Zero means the user cancelled, and
             ' the text box is left unchanged.
             If lpIDList Then
@@ -116,6 +119,7 @@ Partial Friend Class fmPath
                 ' characters is reserved first.
                 Tot = Space(MAX_PATH)
                 SHGetPathFromIDList(lpIDList, Tot)
+                Marshal.FreeCoTaskMem(New IntPtr(lpIDList))
                 ' SHGetPathFromIDList writes a null-terminated path into the buffer, so the text
                 ' is cut at the first null. If no null is found, InStr gives 0, Left raises an
                 ' error and the Catch shows it.
@@ -124,7 +128,9 @@ Partial Friend Class fmPath
                     MsgBox("Percorso non valido.", MsgBoxStyle.Exclamation, "Messaggio di RegAll")
                     Exit Sub
                 End If
-                edPath.Text = Tot
+                ' The chosen folder takes the place of the folder in the box; the file name stays.
+                SeparatePathAndFileName(edPath.Text, strPath, strName)
+                edPath.Text = Tot & "\" & strName
             End If
 
         Catch ex As Exception

@@ -70,6 +70,7 @@ Public Class JobTests
     Public Sub CommandsStartBusNetWithTheirArguments()
         Dim strLog As String = Path.Combine(Dir, "BusNet.log")
         File.Delete(strLog)
+        Send("-*-BUSPICK;BBS_CORTO")
         Send("-*-BUSPICK;BBS_WHITE_X;azienda1;op1")
         Send("-*-BBSPICK;BBS_WHITEUSER_NTSWORK.BBS;az;op")
         Send("-*-BUSPICK;a""b;az;op")
@@ -79,6 +80,22 @@ Public Class JobTests
         Dim arrLines() As String = File.ReadAllLines(strLog)
         Array.Sort(arrLines)
         Assert.Equal({"az . op Business BNPKPICK /B SCHE_BBPKPICK_WHITEUSER_NTSWORK.BBS", "azienda1 . op1 Business BNPKSTET /B BBS_WHITE_X"}, arrLines)
+    End Sub
+
+    <Fact>
+    Public Sub AnAlertServerThatDoesNotAnswerLeavesTheWindowFree()
+        ' A listener with a full queue leaves the program's connection attempt unanswered.
+        Dim oListener As New TcpListener(IPAddress.IPv6Any, 1002)
+        oListener.Server.DualMode = True
+        oListener.Start(0)
+        Dim arrQueue = Enumerable.Range(0, 3).Select(Function(i) New TcpClient().ConnectAsync("127.0.0.1", 1002)).ToArray()
+        Try
+            Threading.Thread.Sleep(2000)
+            Send("--*BS__SIAL;mario;ordine 12;*--")
+            Assert.True(WaitUntil(Function() Title().StartsWith("Alert di Business ( 1)")), Title())
+        Finally
+            oListener.Stop()
+        End Try
     End Sub
 
     <Fact>

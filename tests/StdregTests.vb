@@ -41,6 +41,16 @@ Public Class StdregTests
     End Sub
 
     <Fact>
+    Public Sub SystemInst0ReadsTheRegistryAndGivesTheConnectionBack()
+        SetRow("*", "*", "SystemInst", "0")
+        Stdreg.PrcConn = ConnString & ";Max Pool Size=1;Connect Timeout=2"
+        Dim tBox = Answer("Messaggio da BusSqlMan", nSeconds:=8)
+        Assert.Equal("def", GetSettingReg("Business", "Business\Prova", "Valore", "def"))
+        Assert.Equal("def", GetSettingReg("Business", "Business\Prova", "Valore", "def"))
+        Assert.False(tBox.Result)
+    End Sub
+
+    <Fact>
     Public Sub SystemInst2ReadsTheUserRowOnly()
         SetRow("*", "*", "SystemInst", "2")
         SetRow("Business", "Prova", "Valore", "dell'utente", strUser)
