@@ -1,6 +1,5 @@
 Imports System.Runtime.InteropServices
 
-#Region "Structures"
 Partial Friend Class fmPath
     Inherits System.Windows.Forms.Form
     Public gbAnnullato As Boolean
@@ -9,7 +8,7 @@ Partial Friend Class fmPath
     Private strPath As String
     Private strName As String
 
-    'CostantsdeclarationsforSHBrowseForFolderAPI
+    'Constant declarations for SHBrowseForFolder API
     Const BIF_RETURNONLYFSDIRS As Short = 1
     Const BIF_DONTGOBELOWDOMAIN As Short = 2
     Const BIF_STATUSTEXT As Short = 4
@@ -35,7 +34,7 @@ Partial Friend Class fmPath
     Private Declare Function SHBrowseForFolder Lib "shell32" (ByRef lpbi As BrowseInfo) As Integer
     Private Declare Function SHGetPathFromIDList Lib "shell32" (ByVal pidList As Integer, ByVal lpBuffer As String) As Integer
 
-    'Declaredforstringhandlings
+    'Declared for string handling
     Private Declare Function lstrcat Lib "kernel32" Alias "lstrcatA" (ByVal lpString1 As String, ByVal lpString2 As String) As Integer
 
     Private Sub cmdChiudi_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdChiudi.Click
@@ -44,7 +43,6 @@ Partial Friend Class fmPath
     End Sub
 
     Private Sub cmdGo_Click(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles cmdGo.Click
-        Dim bolix As String = ""
         Try
             If Trim(edPath.Text) = "" Then
                 MsgBox("Nome del file obbligatorio.", MsgBoxStyle.Exclamation, "Messaggio di BusServ")
@@ -102,12 +100,12 @@ Partial Friend Class fmPath
     Public Sub NetBrowse(ByRef edCont As System.Windows.Forms.Control)
         Dim lpIDList As Integer
         Dim BI As BrowseInfo
-        Dim Tot, Z As String
+        Dim strFolder, strTitle As String
         Dim pTitle As IntPtr
         Try
-            Z = vbCrLf & "Selezionare la directory di destinazione."
+            strTitle = vbCrLf & "Selezionare la directory di destinazione."
             BI.hWndOwner = Me.Handle.ToInt32
-            pTitle = Marshal.StringToHGlobalAnsi(Z)
+            pTitle = Marshal.StringToHGlobalAnsi(strTitle)
             BI.lpszTitle = pTitle.ToInt32
             BI.ulFlags = BIF_RETURNONLYFSDIRS
             lpIDList = SHBrowseForFolder(BI)
@@ -117,20 +115,20 @@ Partial Friend Class fmPath
             If lpIDList Then
                 ' The API writes into a buffer the caller supplies, so room for MAX_PATH
                 ' characters is reserved first.
-                Tot = Space(MAX_PATH)
-                SHGetPathFromIDList(lpIDList, Tot)
+                strFolder = Space(MAX_PATH)
+                SHGetPathFromIDList(lpIDList, strFolder)
                 Marshal.FreeCoTaskMem(New IntPtr(lpIDList))
                 ' SHGetPathFromIDList writes a null-terminated path into the buffer, so the text
                 ' is cut at the first null. If no null is found, InStr gives 0, Left raises an
                 ' error and the Catch shows it.
-                Tot = Strings.Left(Tot, InStr(Tot, vbNullChar) - 1)
-                If Tot = "" Then
+                strFolder = Strings.Left(strFolder, InStr(strFolder, vbNullChar) - 1)
+                If strFolder = "" Then
                     MsgBox("Percorso non valido.", MsgBoxStyle.Exclamation, "Messaggio di RegAll")
                     Exit Sub
                 End If
                 ' The chosen folder takes the place of the folder in the box; the file name stays.
                 SeparatePathAndFileName(edPath.Text, strPath, strName)
-                edPath.Text = Tot & "\" & strName
+                edPath.Text = strFolder & "\" & strName
             End If
 
         Catch ex As Exception
@@ -143,23 +141,23 @@ Partial Friend Class fmPath
         Dim n, x As Integer
         Dim IsColon As Boolean
         Try
-            'initializevariables
+            'initialize variables
             n = InStrRev(FullPath, "\")
             x = InStrRev(FullPath, "/")
             If x > n Then n = x
-            'checkfirst for Novellpath
+            'check first for Novell path
             x = InStrRev(FullPath, ":")
             ' The colon counts only after every separator. For "SYS:file.txt", Path keeps the
             ' colon as "SYS:".
             If x > n Then n = x : IsColon = True
-            'checkifapathisgiven
+            'check if a path is given
             If n = 0 Then
                 ' With no separator at all, the file is taken as relative to the current
                 ' directory.
                 Path = CurDir()
                 FileName = FullPath
             Else
-                'setdirectoryname
+                'set directory name
                 If IsColon Then Path = Strings.Left(FullPath, n) Else Path = Strings.Left(FullPath, n - 1)
                 FileName = Mid(FullPath, n + 1)
             End If
@@ -175,4 +173,3 @@ Partial Friend Class fmPath
         End If
     End Sub
 End Class
-#End Region
