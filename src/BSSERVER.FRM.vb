@@ -105,12 +105,9 @@ Partial Class BsServer
 
     Private Sub BsServer_FormClosing(ByVal eventSender As System.Object, ByVal eventArgs As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
         Try
-            Dim Cancel As Boolean = eventArgs.Cancel
-            Dim UnloadMode As System.Windows.Forms.CloseReason = eventArgs.CloseReason
-            If UnloadMode = CloseReason.WindowsShutDown Then
+            If eventArgs.CloseReason = CloseReason.WindowsShutDown Then
                 Me.Close()
             End If
-            eventArgs.Cancel = Cancel
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Messaggio da BusServ", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
@@ -133,7 +130,7 @@ Partial Class BsServer
             edRemoto.Text = ""
             lCount = 0
             NotifyIcon1.Text = "Programma di servizio di Business"
-            ModifyIcon2("Programma di servizio di Business", 3)
+            ModifyIcon("Programma di servizio di Business", 3)
             nIndice = 0
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Messaggio da BusServ", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -146,7 +143,7 @@ Partial Class BsServer
         Dim stDir As String = ""
         Dim stDirAlert As String = ""
         Dim stDefaultName As String = ""
-        Dim salesLog As IO.StreamWriter
+        Dim swAlert As IO.StreamWriter
 
         Try
             stDir = GetSettingReg("Business", "Business", "Dir", "C:")
@@ -186,11 +183,11 @@ Partial Class BsServer
 
             Me.Refresh()
 
-            salesLog = New StreamWriter(strNomeFile, True)
-            salesLog.Write(edRemoto.Text)
+            swAlert = New StreamWriter(strNomeFile, True)
+            swAlert.Write(edRemoto.Text)
 
-            salesLog.Flush() 'This writes the data and flushes the buffer'
-            salesLog.Close() 'Can call close to remove StreamWriter
+            swAlert.Flush() 'This writes the data and flushes the buffer'
+            swAlert.Close() 'Can call close to remove StreamWriter
 
         Catch Excp As Exception
             MessageBox.Show(Excp.Message, "Messaggio da BusServ", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -223,7 +220,7 @@ Partial Class BsServer
     ''' PAGINA DA STAMPARE
     ''' </summary>
     Private Sub printPage(ByVal sender As Object, ByVal e As System.Drawing.Printing.PrintPageEventArgs)
-        Dim lines As Single = 0
+        Dim linesPerPage As Single = 0
         Dim yPos As Single = 0
         Dim xPos As Single = 0
         Dim nMoltiplicatore As Single = 0
@@ -232,15 +229,15 @@ Partial Class BsServer
 
         'FONT CON CUI VIENE STAMPATO
         Dim printFont As New System.Drawing.Font("Arial", 10)
-        Dim lines2 As String() = Nothing
+        Dim textLines As String() = Nothing
         Try
             e.PageSettings.Landscape = False
-            lines = e.MarginBounds.Height / printFont.GetHeight(e.Graphics)
-            lines2 = edRemoto.Text.Replace(vbCrLf, vbLf).Split(vbLf)
-            While nRigaPagina < lines
+            linesPerPage = e.MarginBounds.Height / printFont.GetHeight(e.Graphics)
+            textLines = edRemoto.Text.Replace(vbCrLf, vbLf).Split(vbLf)
+            While nRigaPagina < linesPerPage
 
-                If nRigaPrint <= lines2.Length - 1 Then
-                    line = lines2(nRigaPrint)
+                If nRigaPrint <= textLines.Length - 1 Then
+                    line = textLines(nRigaPrint)
                 Else
                     line = Nothing
                 End If
@@ -254,7 +251,7 @@ Partial Class BsServer
                 nRigaPagina += 1
 
             End While
-            If Not line Is Nothing AndAlso nRigaPrint <= lines2.Length - 1 Then
+            If Not line Is Nothing AndAlso nRigaPrint <= textLines.Length - 1 Then
                 e.HasMorePages = True
             End If
         Catch ex As Exception
@@ -262,7 +259,7 @@ Partial Class BsServer
         End Try
     End Sub
 
-    Private Sub ModifyIcon2(ByRef sTooltip As String, ByRef lIndexImage As Integer)
+    Private Sub ModifyIcon(ByRef sTooltip As String, ByRef lIndexImage As Integer)
 
         Try
             NotifyIcon1.Text = sTooltip
@@ -318,7 +315,7 @@ Partial Class BsServer
             If nIndice > 0 Then
                 If nIndice = 30000 Then nIndice = 0
                 nIndice = nIndice + 1
-                ModifyIcon2("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", IIf(nIndice Mod 2 = 0, 1, 2))
+                ModifyIcon("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", IIf(nIndice Mod 2 = 0, 1, 2))
             End If
         Catch ex As Exception
             MessageBox.Show(ex.Message, "Messaggio da BusServ", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -340,9 +337,9 @@ Partial Class BsServer
     'Questa procedura va a comunicare con il servizio di 
     'avviso di Business, comunicandogli il nome della macchina
     Private Sub AvvisaBn__etim()
-        Dim lCount As Integer = 0
+        Dim lAttese As Integer = 0
         Dim oNetStreamB As NetworkStream
-        Dim arbBox As Byte()
+        Dim arbBuffer As Byte()
 
         Try
             If oTcpClient.Connected AndAlso tConnessione Is Nothing Then
@@ -363,9 +360,9 @@ Partial Class BsServer
                 GoTo ExitProc
             End Try
 
-            lCount = 1
-            While Not oTcpClient.Connected And lCount < 32000
-                lCount = lCount + 1
+            lAttese = 1
+            While Not oTcpClient.Connected And lAttese < 32000
+                lAttese = lAttese + 1
                 Thread.Sleep(10)
             End While
 
@@ -373,8 +370,8 @@ Partial Class BsServer
                 Debug.Print("CONNESSO SUBITO")
                 oNetStreamB = oTcpClient.GetStream()
                 If oNetStreamB.CanWrite Then
-                    arbBox = System.Text.Encoding.UTF8.GetBytes(Environment.MachineName)
-                    oNetStreamB.Write(arbBox, 0, arbBox.Length)
+                    arbBuffer = System.Text.Encoding.UTF8.GetBytes(Environment.MachineName)
+                    oNetStreamB.Write(arbBuffer, 0, arbBuffer.Length)
                     Application.DoEvents()
                 End If
             End If
@@ -388,8 +385,8 @@ ExitProc:
             End If
 
 
-        Catch Err As Exception
-            MessageBox.Show(Err.Message, "Messaggio da BusServ", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Catch ex As Exception
+            MessageBox.Show(ex.Message, "Messaggio da BusServ", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
     End Sub
 
@@ -432,9 +429,9 @@ ExitProc:
 
     Private Sub thServerEvent(ByVal oParameter As Object)
         Dim strAscoltato As String = ""
-        Dim arbBox(1024) As Byte
+        Dim arbBuffer(1024) As Byte
         Dim arrResults() As String = Nothing
-        Dim strFile As String = ""
+        Dim strDir As String = ""
         Dim lBytesCount As Integer = 0
         Dim oNetStream As NetworkStream
 
@@ -448,8 +445,8 @@ ExitProc:
                 Thread.Sleep(50)
                 strAscoltato = ""
                 Do While oNetStream.DataAvailable
-                    lBytesCount = oNetStream.Read(arbBox, 0, arbBox.Length)
-                    strAscoltato = strAscoltato & System.Text.Encoding.UTF8.GetString(arbBox, 0, lBytesCount)
+                    lBytesCount = oNetStream.Read(arbBuffer, 0, arbBuffer.Length)
+                    strAscoltato = strAscoltato & System.Text.Encoding.UTF8.GetString(arbBuffer, 0, lBytesCount)
                 Loop
                 Debug.Print("Dati arrivati alle " & TimeOfDay & ":  " & vbCrLf & strAscoltato)
 
@@ -457,29 +454,29 @@ ExitProc:
                     If Mid(strAscoltato, 4, 7) = "BUSPICK" Then
                         arrResults = strAscoltato.Split(";")
                         ReDim Preserve arrResults(Math.Max(3, UBound(arrResults))) '...Missing fields are Nothing
-                        strFile = Application.StartupPath
+                        strDir = Application.StartupPath
                         If ArgomentiValidi(arrResults(1), arrResults(2), arrResults(3)) Then
                             strParam = arrResults(2) & " . " & arrResults(3) & " Business BNPKSTET /B " & arrResults(1)
-                            Call Process.Start(strFile & "\BusNet.exe", strParam)
+                            Call Process.Start(strDir & "\BusNet.exe", strParam)
                         End If
                     End If
                     If Mid(strAscoltato, 4, 7) = "BBSPICK" Then
                         arrResults = strAscoltato.Split(";")
                         ReDim Preserve arrResults(Math.Max(3, UBound(arrResults))) '...Missing fields are Nothing
-                        strFile = Application.StartupPath
+                        strDir = Application.StartupPath
                         If ArgomentiValidi(arrResults(1), arrResults(2), arrResults(3)) Then
                             strParam = arrResults(2) & " . " & arrResults(3) & " Business BNPKPICK /B SCHE_BBPKPICK" & RitornaNomeUtBub(arrResults(1))
-                            Call Process.Start(strFile & "\BusNet.exe", strParam)
+                            Call Process.Start(strDir & "\BusNet.exe", strParam)
                         End If
                     End If
 
                     If Mid(strAscoltato, 4, 7) = "BBSRICM" Then
                         arrResults = strAscoltato.Split(";")
                         ReDim Preserve arrResults(Math.Max(3, UBound(arrResults))) '...Missing fields are Nothing
-                        strFile = Application.StartupPath
+                        strDir = Application.StartupPath
                         If ArgomentiValidi(arrResults(1), arrResults(2), arrResults(3)) Then
                             strParam = arrResults(2) & " . " & arrResults(3) & " Business BNPKRICM /B SCHE_BBPKRICM" & RitornaNomeUtBub(arrResults(1))
-                            Call Process.Start(strFile & "\BusNet.exe", strParam)
+                            Call Process.Start(strDir & "\BusNet.exe", strParam)
                         End If
                     End If
                 Else
@@ -491,7 +488,7 @@ ExitProc:
                                 '...The tray icon is changed on the form's own thread
                                 Me.Invoke(Sub()
                                               NotifyIcon1.Text = "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")"
-                                              ModifyIcon2("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
+                                              ModifyIcon("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
                                           End Sub)
                                 Beep()
                                 nIndice = 1
@@ -510,7 +507,7 @@ ExitProc:
                                 lCount = lCount + 1
                                 Me.Invoke(Sub()
                                               NotifyIcon1.Text = "Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")"
-                                              ModifyIcon2("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
+                                              ModifyIcon("Alert di Business (" & Strings.Right(" " & CStr(lCount), 2) & ")", 1)
                                           End Sub)
                                 Beep()
                                 nIndice = 1
