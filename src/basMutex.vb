@@ -18,9 +18,7 @@ Module basMutex
     Public bBatch As Boolean = False
 
     Public DirP As String = Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData)
-    Public PrcConn As String = ""
 
-    Public GetSettingRegPerUser As Integer = 9
     Public strParam As String = ""
 
     'WINDOWS API DICHIARAZIONI
@@ -92,7 +90,6 @@ Module basMutex
 
         Dim SolnonexSD As SECURITY_DESCRIPTOR
         Dim SA As SECURITY_ATTRIBUTES
-        Dim ret As Boolean = False
 
         Dim ret1 As Long
         Dim res2 As Long
@@ -104,9 +101,8 @@ Module basMutex
 
         If IsDebugMode() Then Return False
 
-        lpSecurityDescriptor = System.Runtime.InteropServices.Marshal.AllocCoTaskMem( _
-            System.Runtime.InteropServices.Marshal.SizeOf(SolnonexSD))
-        System.Runtime.InteropServices.Marshal.StructureToPtr(SolnonexSD, lpSecurityDescriptor, False)
+        lpSecurityDescriptor = Marshal.AllocCoTaskMem(Marshal.SizeOf(SolnonexSD))
+        Marshal.StructureToPtr(SolnonexSD, lpSecurityDescriptor, False)
 
         'DESCRITTORE SICUREZZA
         ret1 = InitializeSecurityDescriptor(lpSecurityDescriptor, SECURITY_DESCRIPTOR_REVISION)
@@ -120,18 +116,18 @@ Module basMutex
         If ret1 = 0 Then Marshal.FreeCoTaskMem(lpSecurityDescriptor) : Return False
 
         SA.lpSecurityDescriptor = CInt(lpSecurityDescriptor)
-        SA.bInheritHandle = CInt(1) 'True
+        SA.bInheritHandle = 1 'True
 
         SA.nLength = Len(SA)
 
         ' Crea semaforo globale (per HKEY_LOCAL_MACHINE)
-        ret1 = CreateMutex(SA, CInt(1), ("Global\" & strMutexName))
+        ret1 = CreateMutex(SA, 1, "Global\" & strMutexName)
         res2 = Err.LastDllError
         If res2 = ERROR_ALREADY_EXISTS Then bExist = True
         glSolnonexMutexGlobal = CInt(ret1)
 
         ' Crea semaforo locale (per HKEY_CURRENT_USER)
-        ret1 = CreateMutex(SA, CInt(0), strMutexName)
+        ret1 = CreateMutex(SA, 0, strMutexName)
         res2 = Err.LastDllError
         glSolnonexMutexLocal = CInt(ret1)
         Marshal.FreeCoTaskMem(lpSecurityDescriptor)
@@ -175,7 +171,7 @@ Module basMutex
                 CloseHandle(hMutex)
                 Return True
             Else
-                hMutex = OpenMutex(MUTEX_ALL_ACCESS, 0, ("Global\" & strMutexName))
+                hMutex = OpenMutex(MUTEX_ALL_ACCESS, 0, "Global\" & strMutexName)
                 If hMutex <> 0 Then
                     CloseHandle(hMutex)
                     Return True
