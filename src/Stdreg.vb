@@ -92,8 +92,6 @@ Module Stdreg
 
         Dim re_pc As String = "*"
 
-        Dim _IsLetturaConcorrenteSuVB6 As Boolean = False
-
         Dim StrCNSERV As String = Environment.MachineName
         Dim strCNUser As String = Environment.UserName
         Dim re_software As String = strkey1
@@ -189,7 +187,7 @@ Module Stdreg
                                       " AND re_detail = @re_detail" & _
                                       " AND re_nomprop = @re_nomprop" & _
                                       " ORDER BY re_user DESC"
-                    ImpostaParametri(scm, StrCNSERV, IIf(GetSettingRegPerUser = 2, strCNUser, "*").ToString, re_software, _
+                    ImpostaParametri(scm, StrCNSERV, If(GetSettingRegPerUser = 2, strCNUser, "*"), re_software, _
                                      CheckBusProfilo(Command()), re_detail, strValuename)
                     scm.Connection = cn
                     dr = scm.ExecuteReader
@@ -208,7 +206,7 @@ Module Stdreg
                                   " AND re_detail = @re_detail" & _
                                   " AND re_nomprop = @re_nomprop" & _
                                   " ORDER BY re_user DESC"
-                        ImpostaParametri(scm, StrCNSERV, IIf(GetSettingRegPerUser = 2, strCNUser, "*").ToString, re_software, _
+                        ImpostaParametri(scm, StrCNSERV, If(GetSettingRegPerUser = 2, strCNUser, "*"), re_software, _
                                          strIn, re_detail, strValuename)
                         scm.Connection = cn
                         dr = scm.ExecuteReader
@@ -221,7 +219,7 @@ Module Stdreg
                         If re_valprop.Trim <> "" Then
                             scm.CommandText = "INSERT INTO regedit (re_pc, re_user, re_software, re_profil, re_detail, re_nomprop, re_valprop) " & _
                                               "VALUES (@re_pc, @re_user, @re_software, @re_profil, @re_detail, @re_nomprop, @re_valprop)"
-                            ImpostaParametri(scm, StrCNSERV, IIf(GetSettingRegPerUser = 2, strCNUser, "*").ToString, re_software, _
+                            ImpostaParametri(scm, StrCNSERV, If(GetSettingRegPerUser = 2, strCNUser, "*"), re_software, _
                                              CheckBusProfilo(Command()), re_detail, strValuename)
                             scm.Parameters.AddWithValue("@re_valprop", re_valprop)
                             scm.ExecuteNonQuery()
@@ -231,7 +229,7 @@ Module Stdreg
                             If re_valprop.Trim <> "" Then
                                 scm.CommandText = "INSERT INTO regedit (re_pc, re_user, re_software, re_profil, re_detail, re_nomprop, re_valprop) " & _
                                                   "VALUES (@re_pc, @re_user, @re_software, @re_profil, @re_detail, @re_nomprop, @re_valprop)"
-                                ImpostaParametri(scm, StrCNSERV, IIf(GetSettingRegPerUser = 2, strCNUser, "*").ToString, re_software, _
+                                ImpostaParametri(scm, StrCNSERV, If(GetSettingRegPerUser = 2, strCNUser, "*"), re_software, _
                                                  CheckBusProfilo(Command()), re_detail, strValuename)
                                 scm.Parameters.AddWithValue("@re_valprop", re_valprop)
                                 scm.ExecuteNonQuery()
@@ -249,7 +247,7 @@ Module Stdreg
                                       " AND re_detail = @re_detail" & _
                                       " AND re_nomprop = @re_nomprop" & _
                                       " ORDER BY re_user DESC"
-                    ImpostaParametri(scm, StrCNSERV, IIf(GetSettingRegPerUser = 2, strCNUser, "*").ToString, re_software, _
+                    ImpostaParametri(scm, StrCNSERV, If(GetSettingRegPerUser = 2, strCNUser, "*"), re_software, _
                                      strIn, re_detail, strValuename)
                     scm.Connection = cn
                     dr = scm.ExecuteReader
