@@ -186,12 +186,4 @@ Module basMutex
 
     End Function
 
-    Public Function VarPtr(ByVal e As Object) As Integer
-
-        Dim GC As GCHandle = GCHandle.Alloc(e, GCHandleType.Pinned)
-        VarPtr = GC.AddrOfPinnedObject.ToInt32
-        GC.Free()
-
-    End Function
-
 End Module
